@@ -1,0 +1,45 @@
+Option Strict On
+Option Explicit On
+
+Imports System.Text
+
+Module Module1
+
+    Public Sub SetClipText(ByVal txt As String)
+        My.Application.DoEvents()
+        ' A clipboard failure only beeps, and the caller cannot tell the copy failed.
+        Try
+            Clipboard.SetText(txt)
+        Catch ex As System.Exception
+            Beep()
+        End Try
+    End Sub
+
+    Public Function GetClipText() As String
+        If Clipboard.ContainsText Then
+            Return Clipboard.GetText()
+        ElseIf Clipboard.ContainsFileDropList Then
+            Dim SC As System.Collections.Specialized.StringCollection = Clipboard.GetFileDropList
+            Dim rsb As New StringBuilder
+            Dim Loopx As Integer
+            For Loopx = 0 To SC.Count - 1
+                ' Every path ends with CRLF, the last one too, so two files give two
+                ' CRLF-terminated lines.
+                rsb.Append(SC.Item(Loopx) & vbCrLf)
+            Next
+            Return rsb.ToString
+        End If
+        Return ""
+    End Function
+
+    Public Sub ProcessStart(ByVal FileName As String)
+        Try
+            ' FileName is resolved against the program's folder. A missing file or a failed launch
+            ' only beeps.
+            Process.Start(System.IO.Path.Combine(My.Application.Info.DirectoryPath, FileName))
+        Catch ex As System.Exception
+            Beep()
+        End Try
+    End Sub
+
+End Module
