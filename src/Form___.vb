@@ -82,9 +82,12 @@ Public Class Form計算式
         ' Half a line is added so the probe lands inside a text line rather than on the border
         ' between two, e.g. with Font高 = 16, y = 0 probes y = 8.
         Dim p As New Point(4, CInt(y + Font高 * 0.5))
+        ' Mono's GetCharIndexFromPosition leaves out how far the text has scrolled, which its
+        ' GetPositionFromCharIndex adds to every position.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then p.Y += TextBox1.GetPositionFromCharIndex(0).Y
         I = TextBox1.GetCharIndexFromPosition(p)
 
-        Return TextBox1.GetLineFromCharIndex(I)
+        Return GetLineFromCharIndex(TextBox1, I)
     End Function
 
     Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox1.TextChanged
@@ -475,7 +478,7 @@ Public Class Form計算式
         Dim tb = TextBoxA
 
         i先頭文字位置 = tb.GetFirstCharIndexOfCurrentLine
-        Line_no = tb.GetLineFromCharIndex(i先頭文字位置)
+        Line_no = GetLineFromCharIndex(tb, i先頭文字位置)
 
         メモ = tb.Lines(Line_no)
 
@@ -528,6 +531,9 @@ Public Class Form計算式
             .Font = TextBox1.Font
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
                 TextBox1.Font = .Font
+                ' Mono's bindings do not pass My.Settings' change on to the other bound boxes.
+                TextBoxA.Font = .Font
+                TextBox合計.Font = .Font
             End If
         End With
     End Sub

@@ -32,6 +32,15 @@ Module Module1
         Return ""
     End Function
 
+    ''' <summary>
+    ''' Line number, from 0, of the character at index in a text box that does not wrap words.
+    ''' Mono's TextBoxBase.GetLineFromCharIndex counts from 1, so the line feeds before index are
+    ''' counted instead.
+    ''' </summary>
+    Public Function GetLineFromCharIndex(ByVal tb As TextBoxBase, ByVal index As Integer) As Integer
+        Return tb.Text.Take(index).Count(Function(c) c = ControlChars.Lf)
+    End Function
+
     Public Sub ProcessStart(ByVal FileName As String)
         Try
             ' FileName is resolved against the program's folder. A missing file or a failed launch
