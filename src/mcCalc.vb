@@ -16,7 +16,7 @@ Public Class mcCalc
     Dim 位置 As Integer
 
     ' "1E+20" のように CStr が書く指数表記も一つの数値として読みます。
-    Dim 数値pat As New Regex("\G\s*(\d+\.?\d*|\.\d+)(E[+-]?\d+)?", RegexOptions.IgnoreCase)
+    Dim 数値pat As New Regex("\G(\d+\.?\d*|\.\d+)(E[+-]?\d+)?", RegexOptions.IgnoreCase)
 
     Public Function evaluate(ByVal s As String) As Double
         Dim 値 As Double

@@ -73,11 +73,11 @@ Public Class Form計算式Tests
 
     <Fact>
     Public Sub 合計は見えている行の答えの和()
-        Using f = 開く(String.Join(vbCrLf, Enumerable.Repeat("1", 100)))
-            Dim 行数 As Integer = f.TextBoxA.Lines.Count(Function(s) s = "1")
+        Using f = 開く(String.Join(vbCrLf, Enumerable.Repeat("2", 100)))
+            Dim 行数 As Integer = f.TextBoxA.Lines.Count(Function(s) s = "2")
 
             Assert.InRange(行数, 1, 99)
-            Assert.Equal(CStr(行数), f.TextBox合計.Text)
+            Assert.Equal(CStr(2 * 行数), f.TextBox合計.Text)
         End Using
     End Sub
 
