@@ -115,36 +115,25 @@ Public Class Form計算式Tests
     End Sub
 
     <Theory>
-    <InlineData("全ての文字を", "ａ１＋２×３÷４＝ｘ")>
-    <InlineData("英数字を", "ａ１+２*３/４=ｘ")>
-    <InlineData("算術式を", "a１＋２×３÷４＝x")>
-    <InlineData("算術記号を", "a1＋2×3÷4=x")>
-    <InlineData("数字だけを", "a１+２*３/４=x")>
-    <InlineData("ほか", "a１+２*３/４=x")>
-    Public Sub 全角化は処理対象の文字を全角にして答えの表をコピーする(ByVal 処理対象 As String, ByVal 全角 As String)
-        Using f = 開く("a1+2*3/4=x")
+    <InlineData("全角化", "全ての文字を", "a1+2*3/4=x", "ａ１＋２×３÷４＝ｘ")>
+    <InlineData("全角化", "英数字を", "a1+2*3/4=x", "ａ１+２*３/４=ｘ")>
+    <InlineData("全角化", "算術式を", "a1+2*3/4=x", "a１＋２×３÷４＝x")>
+    <InlineData("全角化", "算術記号を", "a1+2*3/4=x", "a1＋2×3÷4=x")>
+    <InlineData("全角化", "数字だけを", "a1+2*3/4=x", "a１+２*３/４=x")>
+    <InlineData("全角化", "ほか", "a1+2*3/4=x", "a１+２*３/４=x")>
+    <InlineData("半角化", "全ての文字を", "ａ１＋２×３÷４＝ｘ", "a1+2*3/4=x")>
+    <InlineData("半角化", "英数字を", "ａ１＋２×３÷４＝ｘ", "a1+2×3÷4=x")>
+    <InlineData("半角化", "算術式を", "ａ１＋２×３÷４＝ｘ", "ａ1+2*3/4=ｘ")>
+    <InlineData("半角化", "算術記号を", "ａ１＋２×３÷４＝ｘ", "ａ１+２*３/４＝ｘ")>
+    <InlineData("半角化", "数字だけを", "ａ１＋２×３÷４＝ｘ", "ａ1＋2×3÷4＝ｘ")>
+    <InlineData("半角化", "ほか", "ａ１＋２×３÷４＝ｘ", "ａ1＋2×3÷4＝ｘ")>
+    Public Sub 半角化と全角化は処理対象の文字を変えて答えの表をコピーする(ByVal ボタン As String, ByVal 処理対象 As String, ByVal メモ As String, ByVal 結果 As String)
+        Using f = 開く(メモ)
             f.ComboBox処理対象.Text = 処理対象
-            f.Button全角化.PerformClick()
+            If ボタン = "全角化" Then f.Button全角化.PerformClick() Else f.Button半角化.PerformClick()
 
-            Assert.Equal(全角, f.TextBox1.Text)
-            Assert.Equal(表(vbTab & vbTab & 全角, "0" & vbTab & "=" & vbTab & "合計"), Clipboard.GetText())
-        End Using
-    End Sub
-
-    <Theory>
-    <InlineData("全ての文字を", "a1+2*3/4=x")>
-    <InlineData("英数字を", "a1+2×3÷4=x")>
-    <InlineData("算術式を", "ａ1+2*3/4=ｘ")>
-    <InlineData("算術記号を", "ａ１+２*３/４＝ｘ")>
-    <InlineData("数字だけを", "ａ1＋2×3÷4＝ｘ")>
-    <InlineData("ほか", "ａ1＋2×3÷4＝ｘ")>
-    Public Sub 半角化は処理対象の文字を半角にして答えの表をコピーする(ByVal 処理対象 As String, ByVal 半角 As String)
-        Using f = 開く("ａ１＋２×３÷４＝ｘ")
-            f.ComboBox処理対象.Text = 処理対象
-            f.Button半角化.PerformClick()
-
-            Assert.Equal(半角, f.TextBox1.Text)
-            Assert.Equal(表(vbTab & vbTab & 半角, "0" & vbTab & "=" & vbTab & "合計"), Clipboard.GetText())
+            Assert.Equal(結果, f.TextBox1.Text)
+            Assert.Equal(表(vbTab & vbTab & 結果, "0" & vbTab & "=" & vbTab & "合計"), Clipboard.GetText())
         End Using
     End Sub
 
