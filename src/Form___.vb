@@ -140,9 +140,10 @@ Public Class Form計算式
 
         p = InStr(計算式, "=")    ' Find "=".
         ' Everything after the first "=" becomes the expression, e.g. "x = 3*2" gives name "x" and
-        ' expression "3*2". Assignment lines leave their result slot empty, so they show no
-        ' answer.
-        pat = New Regex("\s*(\w+)\s*=(.*)", RegexOptions.IgnoreCase)
+        ' expression "3*2". The name is all that stands before the "=" and does not start with a
+        ' digit, so "3*2=" assigns nothing. Assignment lines leave their result slot empty, so
+        ' they show no answer.
+        pat = New Regex("^\s*([^\W\d]\w*)\s*=(.*)", RegexOptions.IgnoreCase)
 
         m = pat.Match(計算式)
 
@@ -183,11 +184,11 @@ Public Class Form計算式
         Dim 変数名 As String
         Dim 変数値 As String
 
-        For i = 0 To 変数名List.Count - 1
+        ' The latest assignment is replaced first, and only whole names, so "a" leaves "ab" alone.
+        For i = 変数名List.Count - 1 To 0 Step -1
             変数名 = CStr(変数名List.Item(i))
             変数値 = CStr(変数値list.Item(i))
-            ' Plain text replacement in assignment order, with no check for word boundaries.
-            s = Replace(s, 変数名, 変数値)
+            s = Regex.Replace(s, "\b" & 変数名 & "\b", 変数値)
         Next
         Return s
     End Function
@@ -479,6 +480,8 @@ Public Class Form計算式
 
         i先頭文字位置 = tb.GetFirstCharIndexOfCurrentLine
         Line_no = GetLineFromCharIndex(tb, i先頭文字位置)
+        ' An empty answer box has no rows to copy.
+        If Line_no >= tb.Lines.Length Then Return
 
         メモ = tb.Lines(Line_no)
 
@@ -499,8 +502,9 @@ Public Class Form計算式
         With TextBox1
             For i = 0 To .Lines.Length - 1
                 s = ""    '計算結果が記録されたテキストボックス
-                If TextBoxA.Lines.Length > i Then
-                    s = TextBoxA.Lines(i)
+                ' TextBoxA's rows start at the top visible line that it was last filled for.
+                If i >= 表示先頭行メモ AndAlso TextBoxA.Lines.Length > i - 表示先頭行メモ Then
+                    s = TextBoxA.Lines(i - 表示先頭行メモ)
                 End If
                 ' Each line is written as result, tab, "=", tab, expression. The "=" is left out
                 ' when there is no result, e.g. "6\t=\t3*2".

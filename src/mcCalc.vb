@@ -21,8 +21,7 @@ Public Class mcCalc
     Public Function evaluate(ByVal s As String) As Double
         Dim 値 As Double
 
-        ' 空の行は変数置換の Replace から Nothing で届くので、空の式として読みます。
-        計算式 = If(s, "")
+        計算式 = s
         位置 = 0
         ok = True
 

@@ -66,8 +66,8 @@ Public Class Form計算式Tests
 
     <Fact>
     Public Sub 変数に代入した値を後の行で使う()
-        Using f = 開く(表("x = 10-14", "100-x"))
-            Assert.Equal({"", "104"}, f.TextBoxA.Lines.Take(2))
+        Using f = 開く(表("x = 10-14", "100-x", "2*2=", "2+1", "a = 2", "ab = 5", "ab*10", "x = x*2", "x"))
+            Assert.Equal({"", "104", "2", "3", "", "", "50", "", "-8"}, f.TextBoxA.Lines.Take(9))
         End Using
     End Sub
 
@@ -144,6 +144,13 @@ Public Class Form計算式Tests
 
             Assert.Equal(f.TextBox1.Text, f.TextBox1.SelectedText)
             Assert.Equal(表("6" & vbTab & "=" & vbTab & "3*2", vbTab & vbTab & "hello", "6" & vbTab & "=" & vbTab & "合計"), Clipboard.GetText())
+
+            f.TextBox1.Text = String.Join(vbCrLf, Enumerable.Range(1, 100))
+            f.TextBox1.Select(f.TextBox1.TextLength, 0)
+            f.TextBox1.ScrollToCaret()
+            待つ(500)
+            f.Button全選択.PerformClick()
+            Assert.Contains(表("100" & vbTab & "=" & vbTab & "100"), Clipboard.GetText())
         End Using
     End Sub
 
@@ -162,6 +169,10 @@ Public Class Form計算式Tests
             f.TextBoxA.Select(f.TextBoxA.GetFirstCharIndexFromLine(1) + 1, 0)
             起こす(f.TextBoxA, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 20, 0))
 
+            Assert.Equal("6", Clipboard.GetText())
+        End Using
+        Using f = 開く("")
+            起こす(f.TextBoxA, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
             Assert.Equal("6", Clipboard.GetText())
         End Using
     End Sub

@@ -29,7 +29,6 @@ Public Class mcCalcTests
 
     <Theory>
     <InlineData("")>
-    <InlineData(Nothing)>
     <InlineData("hello")>
     <InlineData("12 apples")>
     <InlineData("3+")>
