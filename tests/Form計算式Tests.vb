@@ -30,6 +30,16 @@ Public Class Form計算式Tests
         c.GetType().GetMethod(名前, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {e})
     End Sub
 
+    ''' <summary>
+    ''' メモを 1 から 100 までの 100 行にし、最後の行まで巻いて Timer1 が計算し直すのを待ちます。
+    ''' </summary>
+    Private Sub 百行を書いて末尾まで巻く(ByVal f As Form計算式)
+        f.TextBox1.Text = String.Join(vbCrLf, Enumerable.Range(1, 100))
+        f.TextBox1.Select(f.TextBox1.TextLength, 0)
+        f.TextBox1.ScrollToCaret()
+        待つ(500)
+    End Sub
+
     Private Function 表(ByVal ParamArray 行() As String) As String
         Return String.Join(vbCrLf, 行) & vbCrLf
     End Function
@@ -94,10 +104,7 @@ Public Class Form計算式Tests
             待つ(500)
             Assert.Equal("6", f.TextBoxA.Lines(0))
 
-            f.TextBox1.Text = String.Join(vbCrLf, Enumerable.Range(1, 100))
-            f.TextBox1.Select(f.TextBox1.TextLength, 0)
-            f.TextBox1.ScrollToCaret()
-            待つ(500)
+            百行を書いて末尾まで巻く(f)
             Assert.NotEqual("1", f.TextBoxA.Lines(0))
             Assert.Contains("100", f.TextBoxA.Lines)
         End Using
@@ -145,10 +152,7 @@ Public Class Form計算式Tests
             Assert.Equal(f.TextBox1.Text, f.TextBox1.SelectedText)
             Assert.Equal(表("6" & vbTab & "=" & vbTab & "3*2", vbTab & vbTab & "hello", "6" & vbTab & "=" & vbTab & "合計"), Clipboard.GetText())
 
-            f.TextBox1.Text = String.Join(vbCrLf, Enumerable.Range(1, 100))
-            f.TextBox1.Select(f.TextBox1.TextLength, 0)
-            f.TextBox1.ScrollToCaret()
-            待つ(500)
+            百行を書いて末尾まで巻く(f)
             f.Button全選択.PerformClick()
             Assert.Contains(表("100" & vbTab & "=" & vbTab & "100"), Clipboard.GetText())
         End Using
