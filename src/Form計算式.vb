@@ -124,7 +124,6 @@ Public Class Form計算式
         '変数が使われている場合に、それを規制する正規表現パターン
 
         Dim vf As Boolean
-        Dim p As Integer
         Dim 変数名 As String
         Dim pat As Regex
         Dim 計算値 As Double
@@ -138,7 +137,6 @@ Public Class Form計算式
         '変数が使われている場合
 
 
-        p = InStr(計算式, "=")    ' Find "=".
         ' Everything after the first "=" becomes the expression, e.g. "x = 3*2" gives name "x" and
         ' expression "3*2". The name is all that stands before the "=" and does not start with a
         ' digit, so "3*2=" assigns nothing. Assignment lines leave their result slot empty, so
