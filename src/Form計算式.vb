@@ -289,7 +289,7 @@ Public Class Form計算式
 
     Private Function 全角化(ByVal s As String, ByVal 処理対象 As Integer) As String
         Dim i As Integer
-        Dim c, hankaku As Char
+        Dim c, zenkaku As Char
         Dim sb As New System.Text.StringBuilder
 
         If 処理対象 = 全て Then
@@ -306,35 +306,35 @@ Public Class Form計算式
         For i = 1 To Len(s)
 
             c = CChar(Mid(s, i, 1))
-            hankaku = CChar(StrConv(c, vbWide))
+            zenkaku = CChar(StrConv(c, vbWide))
 
             Select Case 処理対象
                 Case 算術記号, 数式
                     ' This choice of "÷" and "×" is made before the category test, and that test
                     ' still checks the original half-width character.
-                    If c = "/" Then hankaku = "÷"c
-                    If c = "*" Then hankaku = "×"c
+                    If c = "/" Then zenkaku = "÷"c
+                    If c = "*" Then zenkaku = "×"c
             End Select
 
             Select Case 処理対象
                 Case 算術記号
                     If InStr("/*+-", c) > 0 Then
-                        c = hankaku
+                        c = zenkaku
                     End If
                 Case 数式
                     If InStr("/*+-=", c) > 0 Then
-                        c = hankaku
+                        c = zenkaku
                     End If
                     If 数字類である(c) Then
-                        c = hankaku
+                        c = zenkaku
                     End If
                 Case 英数字
                     If Char.IsLetterOrDigit(c) And Asc(c) < 128 Then
-                        c = hankaku
+                        c = zenkaku
                     End If
                 Case 数字
                     If 数字類である(c) Then
-                        c = hankaku
+                        c = zenkaku
                     End If
             End Select
 
