@@ -252,18 +252,12 @@ Public Class Form計算式
 
 
     Private Sub Button半角化_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button半角化.Click
-        Dim s As String
-
-        s = TextBox1.Text
-        TextBox1.Text = 半角化(s, get処理対象())
+        TextBox1.Text = 半角化(TextBox1.Text, get処理対象())
         ClipMsg(出力用文字列作成())
     End Sub
 
     Private Sub Button全角化_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button全角化.Click
-        Dim s As String
-
-        s = TextBox1.Text
-        TextBox1.Text = 全角化(s, get処理対象())
+        TextBox1.Text = 全角化(TextBox1.Text, get処理対象())
         ClipMsg(出力用文字列作成())
     End Sub
 
